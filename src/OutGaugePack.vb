@@ -311,13 +311,13 @@ Class Program
         Dim LFS = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
         ' Create a buffer to store incoming data
-        Dim buffer(ConsoleApplication2.OutGauge.Program.BufferSize - 1) As Byte
+        Dim buffer(BufferSize - 1) As Byte
 
         ' Try to connect to Live for Speed and receive data from OutGauge
         Try
 
             ' Create a new UDP end point on which to listen to OutGauge
-            Dim LFSUDP As New IPEndPoint(IPAddress.Parse(ConsoleApplication2.OutGauge.Program.Host), ConsoleApplication2.OutGauge.Program.Port)
+            Dim LFSUDP As New IPEndPoint(IPAddress.Parse(Host), Port)
 
             ' Bind the socket to this end point to start listening
             LFS.Bind(LFSUDP)
@@ -338,7 +338,7 @@ Class Program
                     System.Buffer.BlockCopy(buffer, 0, data, 0, bytesReceived)
 
                     ' Create a complete packet with the data
-                    Dim packet As New ConsoleApplication2.OutGauge.Program.OutGaugePack(data)
+                    Dim packet As New OutGaugePack(data)
 
                     ' Handle the packet received
                     OutGaugePacketReceived(packet)
@@ -368,7 +368,7 @@ Class Program
     Private Shared Sub OutGaugePacketReceived(packet As OutGaugePack)
 
         ' Check if the shift light is on
-        If (packet.ShowLights And ConsoleApplication2.OutGauge.Program.DashLightFlags.DL_SHIFT) > 0 Then
+        If (packet.ShowLights And DashLightFlags.DL_SHIFT) > 0 Then
             ' The And keeps only bit 0, so any nonzero result means the shift bit is set in
             ' ShowLights. DashLights is not consulted.
             Console.WriteLine("Shift-light on!")
